@@ -56,9 +56,8 @@ Namespace BlockStyler
             Print()
             dialogShownHandler()
             Do
-                Dim command As String = Console.ReadLine()
-                If command Is Nothing OrElse command.Trim() = "cancel" Then Exit Do
-                command = command.Trim()
+                Dim command As String = Console.ReadLine()?.Trim()
+                If command Is Nothing OrElse command = "cancel" Then Exit Do
                 If command = "apply" Then
                     applyHandler()
                 ElseIf command = "ok" Then
