@@ -26,23 +26,27 @@ Namespace CAE
     Public Class BaseFemPart
         Inherits CaePart
 
+        ''' <summary>The FEM's FE model: an AssyFEModel for an assembly FEM.</summary>
         Public ReadOnly Property BaseFEModel As BaseFEModel
 
         Friend Sub New(ByVal fullPath As String, ByVal units As UnitCollection)
             MyBase.New(fullPath, units)
-            BaseFEModel = New BaseFEModel(Me)
+            BaseFEModel = If(TypeOf Me Is AssyFemPart, New AssyFEModel(Me), New BaseFEModel(Me))
         End Sub
     End Class
 
-    ''' <summary>An assembly FEM: its FE model holds the occurrences of other FEMs.</summary>
+    ''' <summary>An assembly FEM, a FEM whose FE model holds the occurrences of other FEMs.</summary>
     Public Class AssyFemPart
-        Inherits CaePart
+        Inherits BaseFemPart
 
-        Public ReadOnly Property BaseFEModel As AssyFEModel
+        Public Shadows ReadOnly Property BaseFEModel As AssyFEModel
+            Get
+                Return CType(MyBase.BaseFEModel, AssyFEModel)
+            End Get
+        End Property
 
         Friend Sub New(ByVal fullPath As String, ByVal units As UnitCollection)
             MyBase.New(fullPath, units)
-            BaseFEModel = New AssyFEModel(Me)
         End Sub
     End Class
 
@@ -155,7 +159,7 @@ Namespace CAE
             Me.entities = entities
         End Sub
 
-        ''' <summary>The group's elements, then its meshes.</summary>
+        ''' <summary>The group's elements and meshes, in the order the model file gives them.</summary>
         Public Function GetEntities() As TaggedObject()
             Return entities
         End Function

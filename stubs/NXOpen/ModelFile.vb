@@ -50,10 +50,14 @@ Friend Module ModelFile
     Private Sub AddGroups(ByVal node As XElement, ByVal part As CAE.CaePart, ByVal meshes As Dictionary(Of String, CAE.Mesh),
                           ByVal elements As Dictionary(Of Integer, CAE.FEElement))
         For Each group As XElement In node.Elements("group")
-            Dim entities As New List(Of TaggedObject)(GetElements(group.@elements, elements))
-            If group.@meshes IsNot Nothing Then
-                entities.AddRange(From name In group.@meshes.Split(" "c, StringSplitOptions.RemoveEmptyEntries) Select meshes(name))
-            End If
+            ' Its elements and meshes, in the order of the group's attributes.
+            Dim entities As New List(Of TaggedObject)
+            For Each attribute As XAttribute In group.Attributes()
+                If attribute.Name.LocalName = "elements" Then entities.AddRange(GetElements(attribute.Value, elements))
+                If attribute.Name.LocalName = "meshes" Then
+                    entities.AddRange(From name In attribute.Value.Split(" "c, StringSplitOptions.RemoveEmptyEntries) Select meshes(name))
+                End If
+            Next
             part.CaeGroups.Items.Add(New CAE.CaeGroup(Integer.Parse(group.@label), group.@name, entities.ToArray(), part))
         Next
     End Sub
