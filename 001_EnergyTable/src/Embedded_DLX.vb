@@ -21,8 +21,9 @@ Module Embedded_DLX
             Dim nxtmpdir As String = theSession.GetEnvironmentVariableValue("UGII_TMP_DIR")
             tempDlxFile = Path.Combine(nxtmpdir, dlxResourceName)
             ' FileMode.Create overwrites any file of the same name left by an earlier run.
-            Using outFile As Stream = New FileStream(tempDlxFile, FileMode.Create)
-                Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(dlxResourceName).CopyTo(outFile)
+            Using outFile As Stream = New FileStream(tempDlxFile, FileMode.Create),
+                  dlxStream As Stream = Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(dlxResourceName)
+                dlxStream.CopyTo(outFile)
             End Using
             Return tempDlxFile
         Catch ex As Exception

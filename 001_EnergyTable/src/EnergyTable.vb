@@ -148,9 +148,9 @@ Module EnergyTable
             Dim groupElemIds As New List(Of Integer)
             For Each ent As TaggedObject In thisGroup.GetEntities
                 If TypeOf (ent) Is FEElement Then
-                    'it is an element by id, just add the id
+                    'it is an element by id, just add the id unless a mesh listed before it added it
                     Dim tempElem As FEElement = ent
-                    groupElemIds.Add(tempElem.Label)
+                    If Not groupElemIds.Contains(tempElem.Label) Then groupElemIds.Add(tempElem.Label)
                 ElseIf TypeOf (ent) Is Mesh Then
                     'it is a mesh so find the ids from the mesh
                     Dim tempMesh As CAE.Mesh = ent

@@ -252,7 +252,7 @@ Public Class EnergyTable_bs
                 theProp.Dispose()
                 ''
                 theProp = list_box0.GetProperties()
-                If myMenu.solutions(myMenu.selectedSolution).loadcases(myMenu.selectedLoadcase).iterationNames.Length > 5 Then
+                If myMenu.solutions(myMenu.selectedSolution).loadcaseNames.Length > 5 Then
                     theProp.SetInteger("Height", 10)
                 Else
                     theProp.SetInteger("Height", 5)
@@ -633,8 +633,13 @@ Public Class EnergyTable_bs
                 Else  'Nonlinear
                     '
                     theProp = enum02.GetProperties()
+                    theProp.SetString("Label", "Select Load Case")
                     theProp.SetEnumMembers("Value", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                     theProp.SetLogical("Show", True)
+                    theProp.Dispose()
+                    '
+                    theProp = label0.GetProperties()
+                    theProp.SetString("Label", "Select Iteration(s):")
                     theProp.Dispose()
                     ''
                     theProp = list_box0.GetProperties()
@@ -684,8 +689,13 @@ Public Class EnergyTable_bs
                 Else  'Nonlinear
                     '
                     theProp = enum02.GetProperties()
+                    theProp.SetString("Label", "Select Load Case")
                     theProp.SetEnumMembers("Value", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                     theProp.SetLogical("Show", True)
+                    theProp.Dispose()
+                    '
+                    theProp = label0.GetProperties()
+                    theProp.SetString("Label", "Select Iteration(s):")
                     theProp.Dispose()
                     ''
                     theProp = list_box0.GetProperties()

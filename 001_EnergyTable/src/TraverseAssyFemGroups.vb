@@ -21,8 +21,9 @@ Module TraverseAssyFemGroups
         Dim assyFemPart As NXOpen.CAE.AssyFemPart = Nothing
         Dim simPart As NXOpen.CAE.SimPart = Nothing
 
-        ' No occurrences are added on this branch, so only the part's own groups are returned.
-        If TypeOf caePart Is NXOpen.CAE.BaseFemPart Then
+        ' No occurrences are added on this branch, so only the part's own groups are returned. An
+        ' assembly FEM part is a base FEM part too, and goes on to the next branch.
+        If TypeOf caePart Is NXOpen.CAE.BaseFemPart AndAlso Not TypeOf caePart Is NXOpen.CAE.AssyFemPart Then
             baseFemPart = caePart
             feModel = baseFemPart.BaseFEModel
         ElseIf TypeOf caePart Is NXOpen.CAE.AssyFemPart Then

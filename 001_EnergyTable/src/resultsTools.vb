@@ -88,10 +88,13 @@ Module ResultsTools
                         End If
                     Next
                     ' Trims both arrays to the matches only. For example, 5 types with 2 of the
-                    ' requested quantity leave arrays of 2.
+                    ' requested quantity leave arrays of 2, and none leaves them empty.
                     If counter <> 0 Then
                         ReDim Preserve solutionsMenuOptions.solutions(iSolution).loadcases(iLoadcase).iterations(iIterations).resultTypes(counter - 1)
                         ReDim Preserve solutionsMenuOptions.solutions(iSolution).loadcases(iLoadcase).iterations(iIterations).resultTypeNames(counter - 1)  'redimension the array to the correct size
+                    Else
+                        ReDim solutionsMenuOptions.solutions(iSolution).loadcases(iLoadcase).iterations(iIterations).resultTypes(-1)
+                        ReDim solutionsMenuOptions.solutions(iSolution).loadcases(iLoadcase).iterations(iIterations).resultTypeNames(-1)
                     End If
                 Next
             Next
@@ -161,8 +164,9 @@ Module ResultsTools
     Function getElementResultAccess(ByVal result As NXOpen.CAE.Result, ByVal resultType As NXOpen.CAE.ResultType, ByVal iLoadcase As Integer, ByVal iIteration As Integer, ByVal component As NXOpen.CAE.Result.Component) As NXOpen.CAE.ResultAccess
         Dim typeName = "getElementResultAccess"
         Dim resultAccess As NXOpen.CAE.ResultAccess = Nothing
+        Dim resParams As NXOpen.CAE.ResultParameters = Nothing
         Try
-            Dim resParams As NXOpen.CAE.ResultParameters = theSession.ResultManager.CreateResultParameters()
+            resParams = theSession.ResultManager.CreateResultParameters()
             resParams.SetLoadcaseIteration(iLoadcase, iIteration)
             resParams.SetGenericResultType(resultType)
             resParams.SetResultComponent(component)
@@ -171,6 +175,8 @@ Module ResultsTools
             theSession.ResultManager.DeleteResultParameters(resParams)
         Catch ex As Exception
             theNXMessageBox.Show(typeName, NXOpen.NXMessageBox.DialogType.Error, ex.ToString)
+            ' The parameters are deleted here too when a setter or the access creation failed.
+            If resParams IsNot Nothing Then theSession.ResultManager.DeleteResultParameters(resParams)
             Return Nothing
         End Try
         Return resultAccess

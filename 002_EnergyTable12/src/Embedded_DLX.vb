@@ -26,9 +26,10 @@ Module Embedded_DLX
             tempDlxFile = Path.Combine(EnergyTable.theSession.GetEnvironmentVariableValue("UGII_TMP_DIR"), dlxResourceName)
 
             'Get the file from this assembly's resources and write it to a file in the temp directory
-            Using dlxStream As Stream = New FileStream(tempDlxFile, FileMode.Create)
+            Using dlxStream As Stream = New FileStream(tempDlxFile, FileMode.Create),
+                  resourceStream As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(dlxResourceName)
                 ' FileMode.Create overwrites any copy left by an earlier run.
-                System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(dlxResourceName).CopyTo(dlxStream)
+                resourceStream.CopyTo(dlxStream)
             End Using
 
             Return tempDlxFile

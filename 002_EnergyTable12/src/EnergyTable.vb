@@ -151,8 +151,8 @@ Module EnergyTable
                 If TypeOf tObj Is CAE.FEElement Then
                     Dim elem As CAE.FEElement = tObj
                     ' Element labels are stored rather than objects, because the totals are keyed
-                    ' by label.
-                    elemIds.Add(elem.Label)
+                    ' by label; one that a mesh listed before it already added is skipped.
+                    If Not elemIds.Contains(elem.Label) Then elemIds.Add(elem.Label)
                 ElseIf TypeOf tObj Is CAE.Mesh Then
                     Dim mesh As CAE.Mesh = tObj
                     Dim elements() As CAE.FEElement = myPart.SmartSelectionMgr.CreateRelatedElemMethod(mesh).GetElements

@@ -245,7 +245,7 @@ Public Class EnergyTable_bs
                 propList = list_box0.GetProperties
                 ' The list is 10 rows high when there are more than 5 names and 5 rows otherwise.
                 ' For example, 7 names give a height of 10 and 3 names give a height of 5.
-                If resultsType.solutions(resultsType.selectedSolution).loadcases(resultsType.selectedLoadcase).iterationNames.Length > 5 Then
+                If resultsType.solutions(resultsType.selectedSolution).loadcaseNames.Length > 5 Then
                     propList.SetInteger("Height", 10)
                 Else
                     propList.SetInteger("Height", 5)
@@ -622,8 +622,13 @@ Public Class EnergyTable_bs
                     propList.Dispose()
                 Else
                     propList = enum02.GetProperties
+                    propList.SetString("Label", "Select Load Case")
                     propList.SetEnumMembers("Value", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
                     propList.SetLogical("Show", True)
+                    propList.Dispose()
+
+                    propList = label0.GetProperties
+                    propList.SetString("Label", "Select Iteration(s):")
                     propList.Dispose()
 
                     propList = list_box0.GetProperties
@@ -668,8 +673,13 @@ Public Class EnergyTable_bs
                     propList.Dispose()
                 Else
                     propList = enum02.GetProperties
+                    propList.SetString("Label", "Select Load Case")
                     propList.SetEnumMembers("Value", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
                     propList.SetLogical("Show", True)
+                    propList.Dispose()
+
+                    propList = label0.GetProperties
+                    propList.SetString("Label", "Select Iteration(s):")
                     propList.Dispose()
 
                     propList = list_box0.GetProperties

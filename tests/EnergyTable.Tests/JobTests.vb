@@ -95,7 +95,7 @@ Public Class JobTests
 
         ' Sim side is the sim's, Plate and Edge the FEM's, Bracket the child FEM's; Empty has no elements.
         Journal.AssertLine(output, "list_box01 [ListBox] = 1:Sim side*, 2:Plate*, 3:Edge*, 4:Bracket*")
-        ' Plate holds element 4 and Mesh(1) with 4 again, counted once; Edge shares 3 and 4 with it.
+        ' Plate holds Mesh(1), then its element 4 again, counted once; Edge shares 3 and 4 with it.
         Journal.AssertLine(output, "2 Plate 50.00 40.00")
         Journal.AssertLine(output, "3 Edge 60.00 60.00")
         Assert.DoesNotMatch("(?m)^\s+1\s+Sim side", output)

@@ -6,7 +6,7 @@ Public Class RuleTests
     Public Sub IterationsOfTheChosenLoadcaseAreListedAndHeadedIterationId(ByVal part As String)
         Dim output As String = New Journal().Run(part, {"enum01 = Nonlinear", "enum02 = Unload Step", "list_box0 = 1,3", "ok"})
 
-        Journal.AssertLine(output, "enum02 [Enumeration] = Load Step {Load Step | Unload Step}")
+        Journal.AssertLine(output, "enum02 [Enumeration] Select Load Case = Load Step {Load Step | Unload Step}")
         Journal.AssertLine(output, "list_box0 [ListBox] = 1:Increment 1*, 2:Increment 2*")
         Journal.AssertLine(output, "list_box0 [ListBox] = 1:Increment 1*, 2:Increment 2*, 3:Increment 3*")
         Journal.AssertLine(output, "Loadcase: Unload Step")
