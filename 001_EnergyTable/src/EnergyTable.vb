@@ -875,7 +875,6 @@ Module EnergyTable
     ''' starts empty on the next run instead of being appended to.
     ''' </summary>
     Public Function GetUnloadOption(ByVal dummy As String) As Integer
-        Dim UnloadOption As Integer = Session.LibraryUnloadOption.Immediately
-        Return UnloadOption
+        Return Session.LibraryUnloadOption.Immediately
     End Function
 End Module

@@ -91,7 +91,7 @@ Public Class EnergyTable_bs
 
         ' Asks NX to unload this library as soon as the run ends, so it is not kept loaded between
         ' runs.
-        Return CInt(NXOpen.Session.LibraryUnloadOption.Immediately)
+        Return NXOpen.Session.LibraryUnloadOption.Immediately
 
     End Function
 

@@ -102,7 +102,7 @@ Public Class EnergyTable_bs
     ' should be unloaded
     '------------------------------------------------------------------------------
     Public Shared Function GetUnloadOption(ByVal arg As String) As Integer
-        GetUnloadOption = 1
+        GetUnloadOption = NXOpen.Session.LibraryUnloadOption.Immediately
     End Function
 
     '------------------------------------------------------------------------------
