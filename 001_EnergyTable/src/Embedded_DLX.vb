@@ -17,7 +17,6 @@ Module Embedded_DLX
                 End If
             Next
 
-            Dim tempPath As String = System.IO.Path.GetTempPath
             Dim nxtmpdir As String = theSession.GetEnvironmentVariableValue("UGII_TMP_DIR")
             tempDlxFile = Path.Combine(nxtmpdir, dlxResourceName)
             ' FileMode.Create overwrites any file of the same name left by an earlier run.

@@ -54,7 +54,6 @@ Module EnergyTable
             theNXMessageBox.Show(MessageBoxTitle, NXMessageBox.DialogType.Error, "SIM Part must be loaded")
             Exit Sub
         End If
-        Dim newVersion As Boolean = False
 
         'find simulation object
         Dim workSimPart As SimPart = workBasePart

@@ -194,13 +194,9 @@ Public Class EnergyTable_bs
             theProp.SetEnumAsString("PresentationStyle", "Radio Box")
             theProp.SetEnumAsString("Layout", "Horizontal")
             ' Value
-            Dim StrainEnergy1 As String
-            Dim KineticEnergy1 As String
-            StrainEnergy1 = "Strain Energy"
-            KineticEnergy1 = "Kinetic Energy"
             Dim enum0values1(1) As String
-            enum0values1(0) = StrainEnergy1
-            enum0values1(1) = KineticEnergy1
+            enum0values1(0) = "Strain Energy"
+            enum0values1(1) = "Kinetic Energy"
             theProp.SetEnumMembers("Value", enum0values1)
             ' RetainValue False stops Block Styler from restoring the previous session's choice,
             ' so the value set here is what the dialog shows.
@@ -820,15 +816,13 @@ Public Class EnergyTable_bs
         ' Called by Block UI Styler when the OK or Apply button is clicked
         ' --------------------------------------------------------------------------
         Dim errorCode As Integer = 0
-        Dim handled As Integer
         Try
             errorCode = apply_cb()
         Catch ex As Exception
             errorCode = 1
             theUI.NXMessageBox.Show("Block Styler", NXOpen.NXMessageBox.DialogType.Error, ex.ToString())
         End Try
-        handled = errorCode
-        Return handled
+        Return errorCode
 
     End Function
     '

@@ -126,13 +126,11 @@ Module TraverseAssyFemGroups
                         End If
 
                         theExistingCaeGroupOcc = Nothing
-                        Dim exObj As Exception = Nothing
                         ' A failed lookup throws, and that is treated the same as no occurrence
                         ' found.
                         Try
                             theExistingCaeGroupOcc = feModelOcc.FindObject("CaeGroup[" + aCaeGroup.Name + "]")
                         Catch ex As Exception
-                            exObj = ex
                         End Try
 
                         If theExistingCaeGroupOcc IsNot Nothing Then

@@ -140,7 +140,6 @@ Module ResultsTools
         End If
     End Function
     Function getSolutionResults(ByVal solution As NXOpen.CAE.SimSolution) As NXOpen.CAE.Result
-        Dim result As NXOpen.CAE.Result = Nothing
         Dim resultManager As NXOpen.CAE.ResultManager = theSession.ResultManager
         If resultManager Is Nothing Then
             theNXMessageBox.Show(MessageBoxTitle, NXOpen.NXMessageBox.DialogType.Error, "No valid ResultManager")
@@ -157,8 +156,7 @@ Module ResultsTools
             Return Nothing
         End If
         ' The SolutionResult is returned through its Result base type.
-        result = solutionResult
-        Return result
+        Return solutionResult
     End Function
 
     Function getElementResultAccess(ByVal result As NXOpen.CAE.Result, ByVal resultType As NXOpen.CAE.ResultType, ByVal iLoadcase As Integer, ByVal iIteration As Integer, ByVal component As NXOpen.CAE.Result.Component) As NXOpen.CAE.ResultAccess

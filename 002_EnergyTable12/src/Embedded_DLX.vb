@@ -22,7 +22,6 @@ Module Embedded_DLX
             'Copy file to temp folder
             'Path.GetTempPath is supposed to be the entire path to temp folder, but it usually isn't. 
             'MSDN says to use GetEnvironmentVariable for THIS purpose instead
-            Path.GetTempPath()
             tempDlxFile = Path.Combine(EnergyTable.theSession.GetEnvironmentVariableValue("UGII_TMP_DIR"), dlxResourceName)
 
             'Get the file from this assembly's resources and write it to a file in the temp directory

@@ -799,10 +799,7 @@ Public Class EnergyTable_bs
     ''' because they are read back here.
     ''' </summary>
     Sub selectAllListboxItems(ByVal proplist As PropertyList)
-        Dim listitems As String()
-        listitems = proplist.GetStrings("ListItems")
-        Dim numoflist As Integer
-        numoflist = listitems.Length
+        Dim numoflist As Integer = proplist.GetStrings("ListItems").Length
         Dim selitems As Integer()
         ' The upper bound is count minus one. For example, 3 items give selitems {0, 1, 2}. An
         ' empty list gives an empty array and clears the selection.
