@@ -244,14 +244,14 @@ Module EnergyTable
         If DEBUG Then logStartTime("Build element label hashtable")
         ' With zero elements the array below is empty, and every total stays 0.
         Dim numElemsTotal As Integer = myResult.AskNumElements
-        Dim allElemIds(numElemsTotal - 1) As Integer
+        Dim allElemIndices(numElemsTotal - 1) As Integer
         Dim allElemLabelHash As New Hashtable
         For i As Integer = 0 To numElemsTotal - 1
             ' Result element indices run from 1 to AskNumElements, unlike the 0-based array.
             ' AskElementLabel turns each index into the model's element label, so the table maps
             ' index to label.
-            allElemIds(i) = i + 1
-            allElemLabelHash.Add(allElemIds(i), myResult.AskElementLabel(allElemIds(i)))
+            allElemIndices(i) = i + 1
+            allElemLabelHash.Add(allElemIndices(i), myResult.AskElementLabel(allElemIndices(i)))
         Next
         If DEBUG Then logEndTime("Build element label hashtable")
 
@@ -305,31 +305,31 @@ Module EnergyTable
 
                 Dim isResultDefined() As Boolean
                 Try
-                    ' The flags are aligned with allElemIds: isResultDefined(i) is for index
-                    ' allElemIds(i). Only flagged elements are asked for results, since asking for
+                    ' The flags are aligned with allElemIndices: isResultDefined(i) is for index
+                    ' allElemIndices(i). Only flagged elements are asked for results, since asking for
                     ' an element without a defined result raises an error.
-                    isResultDefined = myResultAccess.IsResultDefined(allElemIds)
-                    Dim elemIdsWithResults As New List(Of Integer)
+                    isResultDefined = myResultAccess.IsResultDefined(allElemIndices)
+                    Dim elemIndicesWithResults As New List(Of Integer)
                     For i As Integer = 0 To numElemsTotal - 1
                         If isResultDefined(i) Then
-                            elemIdsWithResults.Add(allElemIds(i))
+                            elemIndicesWithResults.Add(allElemIndices(i))
                         End If
                     Next
                     If DEBUG Then theLW.WriteLine(vbTab + "Number of elements in model:     " + numElemsTotal.ToString)
-                    If DEBUG Then theLW.WriteLine(vbTab + "Number of elements with results: " + elemIdsWithResults.Count.ToString)
+                    If DEBUG Then theLW.WriteLine(vbTab + "Number of elements with results: " + elemIndicesWithResults.Count.ToString)
 
                     Dim results() As Double = Nothing
-                    theUfSession.Ui.SetStatus("Getting element results for all " & elemIdsWithResults.Count.ToString & " elements in array")
+                    theUfSession.Ui.SetStatus("Getting element results for all " & elemIndicesWithResults.Count.ToString & " elements in array")
 
-                    If DEBUG Then logStartTime("Getting element results for all " & elemIdsWithResults.Count.ToString & " elements in array")
-                    ' The returned values are in the same order as elemIdsWithResults, so
-                    ' results(i) belongs to elemIdsWithResults(i).
-                    results = myResultAccess.AskElementResult(elemIdsWithResults.ToArray)
-                    For i As Integer = 0 To elemIdsWithResults.Count - 1
+                    If DEBUG Then logStartTime("Getting element results for all " & elemIndicesWithResults.Count.ToString & " elements in array")
+                    ' The returned values are in the same order as elemIndicesWithResults, so
+                    ' results(i) belongs to elemIndicesWithResults(i).
+                    results = myResultAccess.AskElementResult(elemIndicesWithResults.ToArray)
+                    For i As Integer = 0 To elemIndicesWithResults.Count - 1
                         ' The key is the label looked up from the index, so labels in hashResult
                         ' match those in the groups. A repeated label makes Hashtable.Add throw,
                         ' which lands in the Catch below with only the totals summed so far.
-                        hashResult.Add(allElemLabelHash(elemIdsWithResults(i)), results(i))
+                        hashResult.Add(allElemLabelHash(elemIndicesWithResults(i)), results(i))
                         totals(colIndex).totalEnergy += results(i)
                     Next
                     If DEBUG Then logEndTime("Getting element results for " & results.Length.ToString & " elements all elements in array")
@@ -413,11 +413,11 @@ Module EnergyTable
         'the element id.
         If DEBUG Then logStartTime("Build element label hashtable")
         Dim numElemsTotal As Integer = myResult.AskNumElements
-        Dim allElemIds(numElemsTotal - 1) As Integer
+        Dim allElemIndices(numElemsTotal - 1) As Integer
         Dim allElemLabelHash As New Hashtable
         For i As Integer = 0 To numElemsTotal - 1
-            allElemIds(i) = i + 1
-            allElemLabelHash.Add(allElemIds(i), myResult.AskElementLabel(allElemIds(i)))
+            allElemIndices(i) = i + 1
+            allElemLabelHash.Add(allElemIndices(i), myResult.AskElementLabel(allElemIndices(i)))
         Next
         If DEBUG Then logEndTime("Build element label hashtable")
 
@@ -463,17 +463,17 @@ Module EnergyTable
 
                 If DEBUG Then logStartTime("Getting element results for " & numElemsTotal.ToString & " elements individually with try/catch")
 
-                For Z As Integer = 1 To numElemsTotal
+                For elemIndex As Integer = 1 To numElemsTotal
                     Dim e As Double = 0.0
                     Try
-                        e = myResultAccess.AskElementResult(Z)
+                        e = myResultAccess.AskElementResult(elemIndex)
                     Catch ex As Exception
 
                     End Try
                     ' Every index gets an entry, with 0 where AskElementResult threw, so each
                     ' labelled element has a value for the group sums. A repeated label makes Add
                     ' throw here, and nothing in this function catches it.
-                    hashResult.Add(allElemLabelHash(Z), e)
+                    hashResult.Add(allElemLabelHash(elemIndex), e)
 
                     'This is the overall total that ignores groups
                     totals(colIndex).totalEnergy += e

@@ -230,7 +230,7 @@ Module EnergyTable
         Dim myResult As CAE.Result = myResultMenuOptions.solutions(myResultMenuOptions.selectedSolution).result
         IF DEBUG Then logEndTime("Getting Result object")
 
-        'Create array of element labels in order to use "AskElementResult(elemLabels)"
+        'Create array of element indices in order to use "AskElementResult(elemIndices)"
         'Create hashtable for execution performance (only use as ref when all results are ready to be output, 
         'otherwise result order could change and the hashtable won't have the correct info)
         IF DEBUG Then logStartTime("Build element label hashtable")
@@ -238,11 +238,11 @@ Module EnergyTable
         ' labels. The hashtable maps each index to its label, so results can be keyed by the
         ' labels that the groups hold.
         Dim numElems As Integer = myResult.AskNumElements
-        Dim elemLabels(numElems - 1) As Integer
+        Dim elemIndices(numElems - 1) As Integer
         Dim elemLabel_Hash As New Hashtable
         For j As Integer = 0 To numElems - 1
-            elemLabels(j) = j + 1
-            elemLabel_Hash.Add(elemLabels(j), myResult.AskElementLabel(elemLabels(j)))
+            elemIndices(j) = j + 1
+            elemLabel_Hash.Add(elemIndices(j), myResult.AskElementLabel(elemIndices(j)))
         Next
         IF DEBUG Then logEndTime("Build element label hashtable")
 
@@ -290,29 +290,29 @@ Module EnergyTable
 
                     'First, check to see which elements have results
                     'because AskElementResult() will throw exception if called on any element without results
-                    Dim resultsDefined() As Boolean = myResultAccess.IsResultDefined(elemLabels)
-                    Dim elemLabelsWithResults As New List(Of Integer)
+                    Dim resultsDefined() As Boolean = myResultAccess.IsResultDefined(elemIndices)
+                    Dim elemIndicesWithResults As New List(Of Integer)
                     For k As Integer = 0 To numElems - 1
-                        If resultsDefined(k) Then elemLabelsWithResults.Add(elemLabels(k))
+                        If resultsDefined(k) Then elemIndicesWithResults.Add(elemIndices(k))
                     Next
                     IF DEBUG Then
                         theLW.WriteLine(vbTab + "Number of elements in model:     " + numElems.ToString)
-                        theLW.WriteLine(vbTab + "Number of elements with results: " + elemLabelsWithResults.Count.ToString)
+                        theLW.WriteLine(vbTab + "Number of elements with results: " + elemIndicesWithResults.Count.ToString)
                     End IF
 
                     'Finally, get the results for the elements with results. 
-                    'accounting for unordered elemLabelsWithResults (thru the use of myResultAccess.AskElementResult(singleElementLabel) along with normal ordering of elemLabels)
-                    'this allows us to maintain more efficient order of elemLabels and still use the AskElementElementResult(elemLabels)
+                    'accounting for unordered elemIndicesWithResults (thru the use of myResultAccess.AskElementResult(singleElementLabel) along with normal ordering of elemIndices)
+                    'this allows us to maintain more efficient order of elemIndices and still use the AskElementElementResult(elemIndices)
                     'with **MATCHING** results (singleResult) by elementLabel to create finalResults array to be returned
                     Dim elemResults() As Double = Nothing
-                    theUfSession.Ui.SetStatus("Getting element results for all " + elemLabelsWithResults.Count.ToString + " elements in array")
-                    IF DEBUG Then logStartTime("Getting element results for all " + elemLabelsWithResults.Count.ToString + " elements in array")
-                    elemResults = myResultAccess.AskElementResult(elemLabelsWithResults.ToArray)
-                    For j As Integer = 0 To elemLabelsWithResults.Count - 1
+                    theUfSession.Ui.SetStatus("Getting element results for all " + elemIndicesWithResults.Count.ToString + " elements in array")
+                    IF DEBUG Then logStartTime("Getting element results for all " + elemIndicesWithResults.Count.ToString + " elements in array")
+                    elemResults = myResultAccess.AskElementResult(elemIndicesWithResults.ToArray)
+                    For j As Integer = 0 To elemIndicesWithResults.Count - 1
                         ' Results come back in the order of the label array passed in, so position
-                        ' j matches elemLabelsWithResults(j). The key is converted from result
+                        ' j matches elemIndicesWithResults(j). The key is converted from result
                         ' index to element label.
-                        elemResult_Hash.Add(elemLabel_Hash(elemLabelsWithResults(j)), elemResults(j))
+                        elemResult_Hash.Add(elemLabel_Hash(elemIndicesWithResults(j)), elemResults(j))
                         myOutputColumns(i).totalEnergy += elemResults(j)
                     Next
                     IF DEBUG Then logEndTime("Getting element results for " + elemResults.Length.ToString + " elements all elements in array")
@@ -384,16 +384,16 @@ Module EnergyTable
         Dim myResult As CAE.Result = myResultMenuOptions.solutions(myResultMenuOptions.selectedSolution).result
         IF DEBUG Then logEndTime("Getting Result object")
 
-        'Create array of element labels in order to use "AskElementResult(elemLabel)"
+        'Create array of element indices in order to use "AskElementResult(elemIndex)"
         'Create hashtable for execution performance (only use as ref when all results are ready to be output, 
         'otherwise result order could change and the hashtable won't have the correct info)
         IF DEBUG Then logStartTime("Build element label hashtable")
         Dim numElems As Integer = myResult.AskNumElements
-        Dim elemLabels(numElems - 1) As Integer
+        Dim elemIndices(numElems - 1) As Integer
         Dim elemLabel_Hash As New Hashtable
         For j As Integer = 0 To numElems - 1
-            elemLabels(j) = j + 1
-            elemLabel_Hash.Add(elemLabels(j), myResult.AskElementLabel(elemLabels(j)))
+            elemIndices(j) = j + 1
+            elemLabel_Hash.Add(elemIndices(j), myResult.AskElementLabel(elemIndices(j)))
         Next
         IF DEBUG Then logEndTime("Build element label hashtable")
 
@@ -428,13 +428,13 @@ Module EnergyTable
                 IF DEBUG Then logStartTime("Getting element results for " + numElems.ToString + " elements individually with try/catch")
                 ' Every element gets an entry in the old path. An element whose query throws is
                 ' recorded as 0.0, so the hashtable holds all numElems labels.
-                For elemLabel As Integer = 1 To numElems
+                For elemIndex As Integer = 1 To numElems
                     Dim singleElemResult As Double = 0.0
                     Try
-                        singleElemResult = myResultAccess.AskElementResult(elemLabel)
+                        singleElemResult = myResultAccess.AskElementResult(elemIndex)
                     Catch ex As Exception
                     End Try
-                    elemResult_Hash.Add(elemLabel_Hash(elemLabel), singleElemResult)
+                    elemResult_Hash.Add(elemLabel_Hash(elemIndex), singleElemResult)
                     myOutputColumns(i).totalEnergy += singleElemResult
                 Next
                 IF DEBUG Then logEndTime("Getting element results for " + elemResult_Hash.Count.ToString + " elements individually with try/catch")
