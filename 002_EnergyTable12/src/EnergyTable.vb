@@ -531,9 +531,9 @@ Module EnergyTable
             Dim tableHeader_4 As String = String.Format("{0,8}{1,-34}", "Group# ", "      Group Name")
             ' One row string per selected group. Each starts as Nothing, and concatenation treats
             ' that as an empty string.
-            Dim tableHeader_5(outputColumns(0).groupPct.Length - 1) As String
-            Dim tableHeader_6 As String = String.Format("{0,42}", "Total Percent " + selectedResultsTypeName + " ---->    ")
-            Dim tableHeader_7 As String = String.Format("{0,42}", "Total " + selectedResultsTypeName + " ---->    ")
+            Dim groupRows(outputColumns(0).groupPct.Length - 1) As String
+            Dim totalPercentRow As String = String.Format("{0,42}", "Total Percent " + selectedResultsTypeName + " ---->    ")
+            Dim totalEnergyRow As String = String.Format("{0,42}", "Total " + selectedResultsTypeName + " ---->    ")
 
             For j As Integer = i To Math.Min(i + outputListCols - 1, outputColumns.Length - 1)
 
@@ -546,12 +546,12 @@ Module EnergyTable
                 End If
 
                 For k As Integer = 0 To selectedGroups.Length - 1
-                    tableHeader_5(k) += String.Format(" {0,10:F2}", outputColumns(j).groupPct(k))
+                    groupRows(k) += String.Format(" {0,10:F2}", outputColumns(j).groupPct(k))
                 Next
 
-                tableHeader_6 += String.Format(" {0,10:F2}", outputColumns(j).totalGroupPercent)
+                totalPercentRow += String.Format(" {0,10:F2}", outputColumns(j).totalGroupPercent)
                 ' G4 keeps the energy total within the 10-wide field across magnitudes.
-                tableHeader_7 += String.Format(" {0,10:G4}", outputColumns(j).totalEnergy)
+                totalEnergyRow += String.Format(" {0,10:G4}", outputColumns(j).totalEnergy)
 
             Next
 
@@ -565,12 +565,12 @@ Module EnergyTable
 
             For j As Integer = 0 To selectedGroups.Length - 1
                 ' 5 + 4 + 33 characters = 42, so the percentages line up under the column headers.
-                theLW.WriteLine(String.Format("{0,5}    {1,-33}{2}", myElemGroupInfo(selectedGroups(j)).groupId, myElemGroupInfo(selectedGroups(j)).groupName, tableHeader_5(j)))
+                theLW.WriteLine(String.Format("{0,5}    {1,-33}{2}", myElemGroupInfo(selectedGroups(j)).groupId, myElemGroupInfo(selectedGroups(j)).groupName, groupRows(j)))
             Next
 
             theLW.WriteLine(vbCrLf)
-            theLW.WriteLine(tableHeader_6)
-            theLW.WriteLine(tableHeader_7)
+            theLW.WriteLine(totalPercentRow)
+            theLW.WriteLine(totalEnergyRow)
 
             theLW.WriteLine(vbCrLf + vbCrLf)
 
@@ -620,9 +620,9 @@ Module EnergyTable
                     tableHeader_3 = String.Format("{0,42}", "Loadcase Name ---->    ")
                 End If
                 Dim tableHeader_4 As String = String.Format("{0,8}{1,-34}", "Group# ", "      Group Name")
-                Dim tableHeader_5(outputColumns(0).groupPct.Length - 1) As String
-                Dim tableHeader_6 As String = String.Format("{0,42}", "Total Percent " + selectedResultsTypeName + " ---->    ")
-                Dim tableHeader_7 As String = String.Format("{0,42}", "Total " + selectedResultsTypeName + " ---->    ")
+                Dim groupRows(outputColumns(0).groupPct.Length - 1) As String
+                Dim totalPercentRow As String = String.Format("{0,42}", "Total Percent " + selectedResultsTypeName + " ---->    ")
+                Dim totalEnergyRow As String = String.Format("{0,42}", "Total " + selectedResultsTypeName + " ---->    ")
 
                 For j As Integer = i To Math.Min(i + outputTextCols - 1, outputColumns.Length - 1)
 
@@ -635,11 +635,11 @@ Module EnergyTable
                     End If
 
                     For k As Integer = 0 To selectedGroups.Length - 1
-                        tableHeader_5(k) += String.Format(" {0,10:F2}", outputColumns(j).groupPct(k))
+                        groupRows(k) += String.Format(" {0,10:F2}", outputColumns(j).groupPct(k))
                     Next
 
-                    tableHeader_6 += String.Format(" {0,10:F2}", outputColumns(j).totalGroupPercent)
-                    tableHeader_7 += String.Format(" {0,10:G4}", outputColumns(j).totalEnergy)
+                    totalPercentRow += String.Format(" {0,10:F2}", outputColumns(j).totalGroupPercent)
+                    totalEnergyRow += String.Format(" {0,10:G4}", outputColumns(j).totalEnergy)
 
                 Next
 
@@ -650,12 +650,12 @@ Module EnergyTable
                 sw.WriteLine(tableHeader_4)
 
                 For j As Integer = 0 To selectedGroups.Length - 1
-                    sw.WriteLine(String.Format("{0,5}    {1,-33}{2}", myElemGroupInfo(selectedGroups(j)).groupId, myElemGroupInfo(selectedGroups(j)).groupName, tableHeader_5(j)))
+                    sw.WriteLine(String.Format("{0,5}    {1,-33}{2}", myElemGroupInfo(selectedGroups(j)).groupId, myElemGroupInfo(selectedGroups(j)).groupName, groupRows(j)))
                 Next
 
                 sw.WriteLine()
-                sw.WriteLine(tableHeader_6)
-                sw.WriteLine(tableHeader_7)
+                sw.WriteLine(totalPercentRow)
+                sw.WriteLine(totalEnergyRow)
 
                 sw.WriteLine(vbCrLf)
 
@@ -692,12 +692,12 @@ Module EnergyTable
             Dim tableHeader_1_iterValue As New List(Of String)
             Dim tableHeader_2 As New List(Of String)
             ' One list per selected group, holding that group's percentage for each column.
-            Dim tableHeader_3(outputColumns(0).groupPct.Length - 1) As List(Of String)
-            Dim tableHeader_4 As New List(Of String)
-            Dim tableHeader_5 As New List(Of String)
+            Dim groupCsvRows(outputColumns(0).groupPct.Length - 1) As List(Of String)
+            Dim totalPercentCsvRow As New List(Of String)
+            Dim totalEnergyCsvRow As New List(Of String)
 
             For j As Integer = 0 To selectedGroups.Length - 1
-                tableHeader_3(j) = New List(Of String)
+                groupCsvRows(j) = New List(Of String)
             Next
 
             If useIterations Then
@@ -716,8 +716,8 @@ Module EnergyTable
                 tableHeader_1_iterValue.Add(",Loadcase Name")
             End If
             tableHeader_2.Add("Group #,Group Name")
-            tableHeader_4.Add(",Total Percent " + selectedResultsTypeName)
-            tableHeader_5.Add(",Total " + selectedResultsTypeName)
+            totalPercentCsvRow.Add(",Total Percent " + selectedResultsTypeName)
+            totalEnergyCsvRow.Add(",Total " + selectedResultsTypeName)
 
             For j As Integer = 0 To outputColumns.Length - 1
 
@@ -732,10 +732,10 @@ Module EnergyTable
 
                 For k As Integer = 0 To selectedGroups.Length - 1
                     ' Percentages are written unrounded, unlike the F2 used in the text outputs.
-                    tableHeader_3(k).Add(outputColumns(j).groupPct(k).ToString)
+                    groupCsvRows(k).Add(outputColumns(j).groupPct(k).ToString)
                 Next
-                tableHeader_4.Add(outputColumns(j).totalGroupPercent)
-                tableHeader_5.Add(outputColumns(j).totalEnergy)
+                totalPercentCsvRow.Add(outputColumns(j).totalGroupPercent)
+                totalEnergyCsvRow.Add(outputColumns(j).totalEnergy)
 
             Next
 
@@ -745,11 +745,11 @@ Module EnergyTable
             sw.WriteLine(Join(tableHeader_2.ToArray, ","))
             For j As Integer = 0 To selectedGroups.Length - 1
                 ' The group name is wrapped in quotes, so commas in the name stay in one cell.
-                sw.WriteLine(myElemGroupInfo(selectedGroups(j)).groupId.ToString + ",""" + myElemGroupInfo(selectedGroups(j)).groupName + """," + Join(tableHeader_3(j).ToArray, ","))
+                sw.WriteLine(myElemGroupInfo(selectedGroups(j)).groupId.ToString + ",""" + myElemGroupInfo(selectedGroups(j)).groupName + """," + Join(groupCsvRows(j).ToArray, ","))
             Next
             sw.WriteLine()
-            sw.WriteLine(Join(tableHeader_4.ToArray, ","))
-            sw.WriteLine(Join(tableHeader_5.ToArray, ","))
+            sw.WriteLine(Join(totalPercentCsvRow.ToArray, ","))
+            sw.WriteLine(Join(totalEnergyCsvRow.ToArray, ","))
 
             sw.WriteLine(vbCrLf)
 
