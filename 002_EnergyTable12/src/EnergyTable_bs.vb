@@ -394,7 +394,7 @@ Public Class EnergyTable_bs
     ''' </summary>
     Public Sub dialogShown_cb()
         Try
-            Dim proplist As PropertyList
+            Dim propList As PropertyList
             propList = toggle0.GetProperties
             Dim propList2 As PropertyList
             propList2 = integer0.GetProperties
@@ -402,28 +402,23 @@ Public Class EnergyTable_bs
             propList2.Dispose()
             propList.Dispose()
             propList = toggle01.GetProperties
-            Dim propList3 As PropertyList
-            propList3 = toggle02.GetProperties
-            propList3.SetLogical("Enable", propList.GetLogical("Value"))
-            propList3.Dispose()
-            Dim propList4 As PropertyList
-            propList4 = string0.GetProperties
-            propList4.SetLogical("Enable", propList.GetLogical("Value"))
-            propList4.Dispose()
-            Dim propList5 As PropertyList
-            propList5 = integer01.GetProperties
-            propList5.SetLogical("Enable", propList.GetLogical("Value"))
-            propList5.Dispose()
+            propList2 = toggle02.GetProperties
+            propList2.SetLogical("Enable", propList.GetLogical("Value"))
+            propList2.Dispose()
+            propList2 = string0.GetProperties
+            propList2.SetLogical("Enable", propList.GetLogical("Value"))
+            propList2.Dispose()
+            propList2 = integer01.GetProperties
+            propList2.SetLogical("Enable", propList.GetLogical("Value"))
+            propList2.Dispose()
             propList.Dispose()
             propList = toggle03.GetProperties
-            Dim propList6 As PropertyList
-            propList6 = toggle04.GetProperties
-            propList6.SetLogical("Enable", propList.GetLogical("Value"))
-            propList6.Dispose()
-            Dim propList7 As PropertyList
-            propList7 = string01.GetProperties
-            propList7.SetLogical("Enable", propList.GetLogical("Value"))
-            propList7.Dispose()
+            propList2 = toggle04.GetProperties
+            propList2.SetLogical("Enable", propList.GetLogical("Value"))
+            propList2.Dispose()
+            propList2 = string01.GetProperties
+            propList2.SetLogical("Enable", propList.GetLogical("Value"))
+            propList2.Dispose()
             propList.Dispose()
         Catch ex As Exception
             EnergyTable.theUI.NXMessageBox.Show("Block Styler", NXOpen.NXMessageBox.DialogType.Error, ex.ToString)
@@ -735,33 +730,30 @@ Public Class EnergyTable_bs
                 propList.Dispose()
             ElseIf block Is integer0 Then
             ElseIf block Is toggle01 Then
-                Dim propList3 As PropertyList
+                Dim propList2 As PropertyList
                 propList = toggle01.GetProperties
-                propList3 = toggle02.GetProperties
-                propList3.SetLogical("Enable", propList.GetLogical("Value"))
-                propList3.Dispose()
-                Dim propList4 As PropertyList
-                propList4 = string0.GetProperties
-                propList4.SetLogical("Enable", propList.GetLogical("Value"))
-                propList4.Dispose()
-                Dim propList5 As PropertyList
-                propList5 = integer01.GetProperties
-                propList5.SetLogical("Enable", propList.GetLogical("Value"))
-                propList5.Dispose()
+                propList2 = toggle02.GetProperties
+                propList2.SetLogical("Enable", propList.GetLogical("Value"))
+                propList2.Dispose()
+                propList2 = string0.GetProperties
+                propList2.SetLogical("Enable", propList.GetLogical("Value"))
+                propList2.Dispose()
+                propList2 = integer01.GetProperties
+                propList2.SetLogical("Enable", propList.GetLogical("Value"))
+                propList2.Dispose()
                 propList.Dispose()
             ElseIf block Is toggle02 Then
             ElseIf block Is string0 Then
             ElseIf block Is integer01 Then
             ElseIf block Is toggle03 Then
-                Dim propList6 As PropertyList
+                Dim propList2 As PropertyList
                 propList = toggle03.GetProperties
-                propList6 = toggle04.GetProperties
-                propList6.SetLogical("Enable", propList.GetLogical("Value"))
-                propList6.Dispose()
-                Dim propList7 As PropertyList
-                propList7 = string01.GetProperties
-                propList7.SetLogical("Enable", propList.GetLogical("Value"))
-                propList7.Dispose()
+                propList2 = toggle04.GetProperties
+                propList2.SetLogical("Enable", propList.GetLogical("Value"))
+                propList2.Dispose()
+                propList2 = string01.GetProperties
+                propList2.SetLogical("Enable", propList.GetLogical("Value"))
+                propList2.Dispose()
                 propList.Dispose()
             ElseIf block Is toggle04 Then
             ElseIf block Is string01 Then
