@@ -216,24 +216,24 @@ Public Class EnergyTable_bs
 
             ' This picks the same type that enum0 starts on: strain energy unless SEsolutions is
             ' Nothing.
-            Dim resultsType As ResultsTools.resultMenuOptions
-            resultsType = EnergyTable.mySEResultMenuOptions
+            Dim myMenu As ResultsTools.resultMenuOptions
+            myMenu = EnergyTable.mySEResultMenuOptions
             If EnergyTable.SEsolutions Is Nothing Then
-                resultsType = EnergyTable.myKEResultMenuOptions
+                myMenu = EnergyTable.myKEResultMenuOptions
             End If
 
             propList = enum01.GetProperties
             propList.SetString("Label", "Select Solution")
             ' The solution is reset to 0 so the load case and iteration lists below are built for
             ' the first solution.
-            resultsType.selectedSolution = 0
-            propList.SetEnumMembers("Value", resultsType.solutionNames)
+            myMenu.selectedSolution = 0
+            propList.SetEnumMembers("Value", myMenu.solutionNames)
             propList.SetLogical("RetainValue", False)
             propList.Dispose()
 
             ' A solution with maxIterationsPerLoadcase = 0 is listed by load case. Any other
             ' solution shows a load case picker and lists that load case's iterations.
-            If resultsType.solutions(resultsType.selectedSolution).maxIterationsPerLoadcase = 0 Then
+            If myMenu.solutions(myMenu.selectedSolution).maxIterationsPerLoadcase = 0 Then
                 propList = enum02.GetProperties
                 propList.SetLogical("Show", False)
                 propList.Dispose()
@@ -245,13 +245,13 @@ Public Class EnergyTable_bs
                 propList = list_box0.GetProperties
                 ' The list is 10 rows high when there are more than 5 names and 5 rows otherwise.
                 ' For example, 7 names give a height of 10 and 3 names give a height of 5.
-                If resultsType.solutions(resultsType.selectedSolution).loadcaseNames.Length > 5 Then
+                If myMenu.solutions(myMenu.selectedSolution).loadcaseNames.Length > 5 Then
                     propList.SetInteger("Height", 10)
                 Else
                     propList.SetInteger("Height", 5)
                 End If
                 propList.SetLogical("SingleSelect", False)
-                propList.SetStrings("ListItems", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
+                propList.SetStrings("ListItems", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                 ' Every item starts selected, so by default all entries are reported.
                 selectAllListboxItems(propList)
                 propList.Dispose()
@@ -261,8 +261,8 @@ Public Class EnergyTable_bs
                 propList.SetString("Label", "Select Load Case")
                 ' The load case is reset to 0 so the iteration list matches the first member of
                 ' enum02.
-                resultsType.selectedLoadcase = 0
-                propList.SetEnumMembers("Value", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
+                myMenu.selectedLoadcase = 0
+                propList.SetEnumMembers("Value", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                 propList.SetLogical("Show", True)
                 propList.SetLogical("RetainValue", False)
                 propList.Dispose()
@@ -272,13 +272,13 @@ Public Class EnergyTable_bs
                 propList.Dispose()
 
                 propList = list_box0.GetProperties
-                If resultsType.solutions(resultsType.selectedSolution).loadcases(resultsType.selectedLoadcase).iterationNames.Length > 5 Then
+                If myMenu.solutions(myMenu.selectedSolution).loadcases(myMenu.selectedLoadcase).iterationNames.Length > 5 Then
                     propList.SetInteger("Height", 10)
                 Else
                     propList.SetInteger("Height", 5)
                 End If
                 propList.SetLogical("SingleSelect", False)
-                propList.SetStrings("ListItems", resultsType.solutions(resultsType.selectedSolution).loadcases(resultsType.selectedLoadcase).iterationNames)
+                propList.SetStrings("ListItems", myMenu.solutions(myMenu.selectedSolution).loadcases(myMenu.selectedLoadcase).iterationNames)
                 selectAllListboxItems(propList)
                 propList.Dispose()
 
@@ -450,41 +450,41 @@ Public Class EnergyTable_bs
             EnergyTable.selectedResultsTypeName = propList.GetEnumAsString("Value")
             propList.Dispose()
 
-            Dim resultsType As ResultsTools.resultMenuOptions
-            resultsType = EnergyTable.mySEResultMenuOptions
+            Dim myMenu As ResultsTools.resultMenuOptions
+            myMenu = EnergyTable.mySEResultMenuOptions
             ' resultsTypeId 1 selects kinetic energy, following the member order set in
             ' initialize_cb. Every other value falls back to strain energy.
             If resultsTypeId = 1 Then
-              resultsType = EnergyTable.myKEResultMenuOptions
+              myMenu = EnergyTable.myKEResultMenuOptions
             End If
 
             propList = enum01.GetProperties
-            resultsType.selectedSolution = propList.GetEnum("Value")
+            myMenu.selectedSolution = propList.GetEnum("Value")
             propList.Dispose()
 
             ' This must match the branch in initialize_cb. With no iterations, list_box0 holds
             ' load cases and enum02 is hidden. Otherwise enum02 picks one load case and list_box0
             ' holds its iterations.
-            If resultsType.solutions(resultsType.selectedSolution).maxIterationsPerLoadcase = 0 Then
+            If myMenu.solutions(myMenu.selectedSolution).maxIterationsPerLoadcase = 0 Then
                 propList = list_box0.GetProperties
-                resultsType.selectedLoadcases = propList.GetIntegerVector("SelectedItems")
+                myMenu.selectedLoadcases = propList.GetIntegerVector("SelectedItems")
                 propList.Dispose()
 
                 ' With no iterations, selectedIterations still holds one index, which is 0.
-                ReDim resultsType.selectedIterations(0)
-                resultsType.selectedIterations(0) = 0
+                ReDim myMenu.selectedIterations(0)
+                myMenu.selectedIterations(0) = 0
             Else
                 propList = enum02.GetProperties
-                resultsType.selectedLoadcase = propList.GetEnum("Value")
+                myMenu.selectedLoadcase = propList.GetEnum("Value")
                 propList.Dispose()
 
                 ' Both branches fill selectedLoadcases and selectedIterations. Here the single
                 ' load case from enum02 becomes a one-element array.
-                ReDim resultsType.selectedLoadcases(0)
-                resultsType.selectedLoadcases(0) = resultsType.selectedLoadcase
+                ReDim myMenu.selectedLoadcases(0)
+                myMenu.selectedLoadcases(0) = myMenu.selectedLoadcase
 
                 propList = list_box0.GetProperties
-                resultsType.selectedIterations = propList.GetIntegerVector("SelectedItems")
+                myMenu.selectedIterations = propList.GetIntegerVector("SelectedItems")
                 propList.Dispose()
             End If
 
@@ -553,7 +553,7 @@ Public Class EnergyTable_bs
                 ' At least one of the three outputs must be on. Otherwise nothing runs and the
                 ' user is told, with a result of 1.
                 If EnergyTable.outputList_sw Or EnergyTable.outputText_sw Or EnergyTable.outputCsv_sw Then
-                    EnergyTable.doIt(resultsType)
+                    EnergyTable.doIt(myMenu)
                 Else
                     errorCode = 1
                     EnergyTable.theUI.NXMessageBox.Show(EnergyTable.MessageBoxTitle, NXOpen.NXMessageBox.DialogType.Error, "No output selected")
@@ -582,7 +582,7 @@ Public Class EnergyTable_bs
     '------------------------------------------------------------------------------
     Public Function update_cb(ByVal block As NXOpen.BlockStyler.UIBlock) As Integer
         Try
-            Dim resultsType As ResultsTools.resultMenuOptions
+            Dim myMenu As ResultsTools.resultMenuOptions
             Dim propList As PropertyList
             ' A change of energy type swaps in that type's solution names and rebuilds the load
             ' case and iteration lists for its stored selectedSolution and selectedLoadcase.
@@ -593,16 +593,16 @@ Public Class EnergyTable_bs
                 resultsTypeId = propList.GetEnum("Value")
                 propList.Dispose()
 
-                resultsType = EnergyTable.mySEResultMenuOptions
+                myMenu = EnergyTable.mySEResultMenuOptions
                 If resultsTypeId = 1 Then
-                    resultsType = EnergyTable.myKEResultMenuOptions
+                    myMenu = EnergyTable.myKEResultMenuOptions
                 End If
 
                 propList = enum01.GetProperties
-                propList.SetEnumMembers("Value", resultsType.solutionNames)
+                propList.SetEnumMembers("Value", myMenu.solutionNames)
                 propList.Dispose()
 
-                If resultsType.solutions(resultsType.selectedSolution).maxIterationsPerLoadcase = 0 Then
+                If myMenu.solutions(myMenu.selectedSolution).maxIterationsPerLoadcase = 0 Then
                     propList = enum02.GetProperties
                     propList.SetLogical("Show", False)
                     propList.Dispose()
@@ -612,13 +612,13 @@ Public Class EnergyTable_bs
                     propList.Dispose()
 
                     propList = list_box0.GetProperties
-                    propList.SetStrings("ListItems", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
+                    propList.SetStrings("ListItems", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                     selectAllListboxItems(propList)
                     propList.Dispose()
                 Else
                     propList = enum02.GetProperties
                     propList.SetString("Label", "Select Load Case")
-                    propList.SetEnumMembers("Value", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
+                    propList.SetEnumMembers("Value", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                     propList.SetLogical("Show", True)
                     propList.Dispose()
 
@@ -627,7 +627,7 @@ Public Class EnergyTable_bs
                     propList.Dispose()
 
                     propList = list_box0.GetProperties
-                    propList.SetStrings("ListItems", resultsType.solutions(resultsType.selectedSolution).loadcases(resultsType.selectedLoadcase).iterationNames)
+                    propList.SetStrings("ListItems", myMenu.solutions(myMenu.selectedSolution).loadcases(myMenu.selectedLoadcase).iterationNames)
                     selectAllListboxItems(propList)
                     propList.Dispose()
 
@@ -640,9 +640,9 @@ Public Class EnergyTable_bs
                 resultsTypeId = propList.GetEnum("Value")
                 propList.Dispose()
 
-                resultsType = EnergyTable.mySEResultMenuOptions
+                myMenu = EnergyTable.mySEResultMenuOptions
                 If resultsTypeId = 1 Then
-                    resultsType = EnergyTable.myKEResultMenuOptions
+                    myMenu = EnergyTable.myKEResultMenuOptions
                 End If
 
                 propList = enum01.GetProperties
@@ -651,9 +651,9 @@ Public Class EnergyTable_bs
 
                 ' The chosen index is stored on the options before the lookups below, so the lists
                 ' are built for the new solution.
-                resultsType.selectedSolution = selectedSolution
+                myMenu.selectedSolution = selectedSolution
 
-                If resultsType.solutions(resultsType.selectedSolution).maxIterationsPerLoadcase = 0 Then
+                If myMenu.solutions(myMenu.selectedSolution).maxIterationsPerLoadcase = 0 Then
                     propList = enum02.GetProperties
                     propList.SetLogical("Show", False)
                     propList.Dispose()
@@ -663,13 +663,13 @@ Public Class EnergyTable_bs
                     propList.Dispose()
 
                     propList = list_box0.GetProperties
-                    propList.SetStrings("ListItems", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
+                    propList.SetStrings("ListItems", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                     selectAllListboxItems(propList)
                     propList.Dispose()
                 Else
                     propList = enum02.GetProperties
                     propList.SetString("Label", "Select Load Case")
-                    propList.SetEnumMembers("Value", resultsType.solutions(resultsType.selectedSolution).loadcaseNames)
+                    propList.SetEnumMembers("Value", myMenu.solutions(myMenu.selectedSolution).loadcaseNames)
                     propList.SetLogical("Show", True)
                     propList.Dispose()
 
@@ -678,7 +678,7 @@ Public Class EnergyTable_bs
                     propList.Dispose()
 
                     propList = list_box0.GetProperties
-                    propList.SetStrings("ListItems", resultsType.solutions(resultsType.selectedSolution).loadcases(resultsType.selectedLoadcase).iterationNames)
+                    propList.SetStrings("ListItems", myMenu.solutions(myMenu.selectedSolution).loadcases(myMenu.selectedLoadcase).iterationNames)
                     selectAllListboxItems(propList)
                     propList.Dispose()
 
@@ -690,16 +690,16 @@ Public Class EnergyTable_bs
                 resultsTypeId = propList.GetEnum("Value")
                 propList.Dispose()
 
-                resultsType = EnergyTable.mySEResultMenuOptions
+                myMenu = EnergyTable.mySEResultMenuOptions
                 If resultsTypeId = 1 Then
-                    resultsType = EnergyTable.myKEResultMenuOptions
+                    myMenu = EnergyTable.myKEResultMenuOptions
                 End If
 
                 propList = enum01.GetProperties
                 Dim selectedSolution As Integer = propList.GetEnum("Value")
                 propList.Dispose()
 
-                resultsType.selectedSolution = selectedSolution
+                myMenu.selectedSolution = selectedSolution
 
                 Dim selectedLoadcase As Integer
 
@@ -708,12 +708,12 @@ Public Class EnergyTable_bs
                 propList.Dispose()
 
                 ' The chosen load case is stored before its iteration names are read.
-                resultsType.selectedLoadcase = selectedLoadcase
+                myMenu.selectedLoadcase = selectedLoadcase
 
                 propList = list_box0.GetProperties
                 ' Multiple iterations may be selected at once.
                 propList.SetLogical("SingleSelect", False)
-                propList.SetStrings("ListItems", resultsType.solutions(resultsType.selectedSolution).loadcases(resultsType.selectedLoadcase).iterationNames)
+                propList.SetStrings("ListItems", myMenu.solutions(myMenu.selectedSolution).loadcases(myMenu.selectedLoadcase).iterationNames)
                 selectAllListboxItems(propList)
                 propList.Dispose()
 
